@@ -30,8 +30,9 @@ Module Module1
                 Exit Sub
             End If
 
+            Server = My.Application.CommandLineArgs(0)
             Console.WriteLine("Connecting to server " & Server)
-            ConnectToServerWithChannel("localhost", "", "", 3897, 3898)
+            ConnectToServerWithChannel(Server, "", "", 3897, 3898)
 
             Console.WriteLine("1 : Tjek Monitor Credetinals")
             Console.WriteLine("2 : Tjek Localtime (Windows)")
@@ -55,6 +56,7 @@ Module Module1
 
             Select Case Menu
                 Case "1"
+                    getMonitorCredentials()
                 Case "2"
                     getWindowsLocalTime()
                 Case "3"
@@ -399,6 +401,30 @@ Module Module1
 
     End Function
     ''' <summary>
+    ''' Prints the monitor credential that the server has assigned to each active device.
+    ''' </summary>
+    Sub getMonitorCredentials()
+        Try
+            For Each Dev As DeviceSettings In ActiveManager.getDeviceSettingsByDeviceType(Devicetype.Windows)
+                If Dev.Status = DeviceStatus.Active Then
+                    If Not String.IsNullOrEmpty(Dev.HostName) Then
+                        Console.WriteLine("Host : " & Dev.HostName)
+                    Else
+                        Console.WriteLine("Host : " & Dev.IPAddress)
+                    End If
+                    If Not String.IsNullOrEmpty(Dev.MonitorCredential) Then
+                        Console.WriteLine("Credential : " & Dev.MonitorCredential)
+                    Else
+                        Console.WriteLine("Credential : No credential assigned")
+                    End If
+                    Console.WriteLine("")
+                End If
+            Next
+
+        Catch ex As Exception
+        End Try
+    End Sub
+    ''' <summary>
     ''' Queries each active device live over WMI by IP address; the WMI filter ParentID = 0 returns
     ''' only top-level features.
     ''' </summary>
@@ -496,7 +522,7 @@ Module Module1
                         Console.WriteLine("Host : " & Dev.IPAddress)
                     End If
                     Console.WriteLine("")
-                    Console.WriteLine("Logicaldisk")
+                    Console.WriteLine("Physical Disk")
                     Dim ds As DataSet = ActiveManager.WMIQuery(Dev.IPAddress, "select Name, Size, Caption, SerialNumber from win32_DiskDrive")
                     If Not IsNothing(ds) Then
                         If Not IsNothing(ds.Tables(0)) Then
@@ -665,7 +691,7 @@ Module Module1
                         Console.WriteLine("Host : " & Dev.IPAddress)
                     End If
                     Console.WriteLine("")
-                    Console.WriteLine("Logicaldisk")
+                    Console.WriteLine("Computer System")
                     Dim ds As DataSet = ActiveManager.WMIQuery(Dev.IPAddress, "select Name, Domain, Manufacturer, Model, TotalPhysicalMemory from win32_ComputerSystem")
                     If Not IsNothing(ds) Then
                         If Not IsNothing(ds.Tables(0)) Then
