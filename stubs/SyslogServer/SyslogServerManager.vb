@@ -59,16 +59,13 @@ Public Class SyslogServerManager
     ''' <summary>The rows that pass Filter, sorted, with the listed columns in that order (* for all).</summary>
     Private Function Project(ByVal Table As DataTable, ByVal Filter As String, ByVal Sort As String, ByVal Columns As String) As DataSet
         Dim Result As New DataSet
-        Dim View As New DataView(Table, Filter, Sort, DataViewRowState.CurrentRows)
-        If Columns.Trim = "*" Then
-            Result.Tables.Add(View.ToTable)
-        Else
-            Dim Names = Columns.Split(","c).Select(Function(c) c.Trim).ToArray
-            For Each Name In Names
-                If Not Table.Columns.Contains(Name) Then Table.Columns.Add(Name)
-            Next
-            Result.Tables.Add(View.ToTable(False, Names))
-        End If
+        Dim Names = Columns.Split(","c).Select(Function(c) c.Trim).ToArray
+        If Columns.Trim = "*" Then Names = Table.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray
+        ' A selected column that no row has is still in the result, with every value missing.
+        For Each Name In Names
+            If Not Table.Columns.Contains(Name) Then Table.Columns.Add(Name)
+        Next
+        Result.Tables.Add(New DataView(Table, Filter, Sort, DataViewRowState.CurrentRows).ToTable(False, Names))
         Return Result
     End Function
 
@@ -118,11 +115,7 @@ Public Class SyslogServerManager
             If m.Groups("select").Success Then Columns = m.Groups("select").Value
             If m.Groups("sort").Success Then Sort = m.Groups("sort").Value
         Next
-        Dim Table = If(ClassTable(Device, "ScheduledTask"), New DataTable("ScheduledTask"))
-        For Each Name In {"TaskPath", "NumberOfMissedRuns"}
-            If Not Table.Columns.Contains(Name) Then Table.Columns.Add(Name)
-        Next
-        Result.Data = Project(Table, String.Join(" AND ", Filters), Sort, Columns)
+        Result.Data = Project(If(ClassTable(Device, "ScheduledTask"), New DataTable("ScheduledTask")), String.Join(" AND ", Filters), Sort, Columns)
         Result.Status = True
         Return Result
     End Function
