@@ -117,7 +117,7 @@ Module Module1
 
     ''' <summary>
     ''' Writes one HTML page listing every active Windows device, with header and footer from
-    ''' BootstrapReport. Any failure is discarded silently.
+    ''' BootstrapReport. Any failure is written to the console.
     ''' </summary>
     Sub RunServerList()
         Try
@@ -133,14 +133,14 @@ Module Module1
             Next
             outPut &= BootstrapReport.CreateBootstrapReportFooter
             ' The StreamWriter constructor overwrites any existing file; if the folder is missing,
-            ' the exception is swallowed and no file is written.
+            ' no file is written and the error is shown.
             Dim sw As New System.IO.StreamWriter("c:\temp\serverliste.html")
             sw.Write(outPut)
             ' Close flushes the buffered HTML to disk; without it the file can be left empty or
             ' truncated.
             sw.Close()
         Catch ex As Exception
-
+            Console.WriteLine("Error in RunServerList " & ex.Message)
         End Try
     End Sub
 
@@ -193,7 +193,7 @@ Module Module1
                 Exit Sub
             End If
 
-            If IsNothing(cpu) Then
+            If IsNothing(cpu) OrElse cpu.Count = 0 Then
                 Console.WriteLine("No CPU Information found")
                 Exit Sub
             End If
@@ -216,7 +216,7 @@ Module Module1
             If Not IsNothing(rt1) AndAlso rt1.Status Then
                 If rt1.StatusText = "TRUE" Then
                     Console.WriteLine("Virtual/Fysisk : Virtuel")
-                    Console.WriteLine("VMware VMX " & virtualInfo.vmPath)
+                    Console.WriteLine("VMware VMX " & If(IsNothing(virtualInfo), "", virtualInfo.vmPath))
 
                 Else
                     Console.WriteLine("Virtual/Fysisk : Fysisk")
@@ -224,8 +224,7 @@ Module Module1
             End If
 
             Console.WriteLine("CPU " & cpu.Count)
-            ' Only the first processor's core count is shown. An empty list throws here, and the
-            ' catch ends this device's output with no message.
+            ' Only the first processor's core count is shown.
             Console.WriteLine("CPU Cores " & cpu(0).Cores.ToString)
             ' The "##" format rounds to a whole number and prints nothing for zero, for example
             ' 15.6 prints as 16 and 0.4 prints as an empty string.
@@ -314,7 +313,7 @@ Module Module1
                 Exit Function
             End If
 
-            If IsNothing(cpu) Then
+            If IsNothing(cpu) OrElse cpu.Count = 0 Then
                 Console.WriteLine("No CPU Information found")
                 Exit Function
             End If
@@ -335,7 +334,7 @@ Module Module1
             If Not IsNothing(rt1) AndAlso rt1.Status Then
                 If rt1.StatusText = "TRUE" Then
                     sb.AppendLine("<tr><th>Virtual/Physical</th><td>Virtual</td></tr>")
-                    sb.AppendLine("<tr><th>VMware VMX File</th><td>" & virtualInfo.vmPath & "</td></tr>")
+                    sb.AppendLine("<tr><th>VMware VMX File</th><td>" & If(IsNothing(virtualInfo), "", virtualInfo.vmPath) & "</td></tr>")
                 Else
                     sb.AppendLine("<tr><th>Virtual/Physical</th><td>Physical</td></tr>")
                 End If
@@ -443,9 +442,8 @@ Module Module1
                     Console.WriteLine("")
                     Dim ds As DataSet = ActiveManager.WMIQuery(Dev.IPAddress, "select * from win32_serverfeature where ParentID = 0")
                     If Not IsNothing(ds) Then
-                        ' A DataSet with no tables makes Tables(0) throw, which ends the loop
-                        ' through the outer catch.
-                        If Not IsNothing(ds.Tables(0)) Then
+                        ' A DataSet with no tables prints no features for this device.
+                        If ds.Tables.Count > 0 Then
                             For Each dr As DataRow In ds.Tables(0).Rows
                                 Console.WriteLine(dr(0).ToString & " " & dr(1).ToString & " " & dr(2).ToString)
                             Next
@@ -476,7 +474,7 @@ Module Module1
                     Console.WriteLine("Logicaldisk")
                     Dim ds As DataSet = ActiveManager.WMIQuery(Dev.IPAddress, "select Name, FreeSpace, size, FileSystem, VolumeSerialNumber, MediaType, VolumeName from win32_Logicaldisk")
                     If Not IsNothing(ds) Then
-                        If Not IsNothing(ds.Tables(0)) Then
+                        If ds.Tables.Count > 0 Then
                             For Each dr As DataRow In ds.Tables(0).Rows
                                 Dim Disk As New Asset_HW_LogicalDisk
                                 Disk.deviceID = Dev.DeviceID
@@ -525,7 +523,7 @@ Module Module1
                     Console.WriteLine("Physical Disk")
                     Dim ds As DataSet = ActiveManager.WMIQuery(Dev.IPAddress, "select Name, Size, Caption, SerialNumber from win32_DiskDrive")
                     If Not IsNothing(ds) Then
-                        If Not IsNothing(ds.Tables(0)) Then
+                        If ds.Tables.Count > 0 Then
                             For Each dr As DataRow In ds.Tables(0).Rows
                                 Dim Disk As New Asset_HW_PhysicalDisk
                                 Disk.deviceID = Dev.DeviceID
@@ -598,7 +596,7 @@ Module Module1
             Dim AssetList As New List(Of Asset_NET_RouteIPv4)
             Dim ds As DataSet = ActiveManager.WMIQueryByDeviceID(DeviceID, "select * from Win32_IP4PersistedRouteTable")
             If Not IsNothing(ds) Then
-                If Not IsNothing(ds.Tables(0)) Then
+                If ds.Tables.Count > 0 Then
                     For Each dr As DataRow In ds.Tables(0).Rows
                         Dim Asset As New Asset_NET_RouteIPv4
                         Asset.deviceID = DeviceID
@@ -634,7 +632,7 @@ Module Module1
             Dim LogicalDisks = New List(Of Asset_HW_LogicalDisk)
             Dim ds As DataSet = ActiveManager.WMIQueryByDeviceID(DeviceID, "select Name, FreeSpace, size, FileSystem, VolumeSerialNumber, MediaType from win32_Logicaldisk")
             If Not IsNothing(ds) Then
-                If Not IsNothing(ds.Tables(0)) Then
+                If ds.Tables.Count > 0 Then
                     For Each dr As DataRow In ds.Tables(0).Rows
                         Dim Disk As New Asset_HW_LogicalDisk
                         Disk.deviceID = DeviceID
@@ -694,7 +692,7 @@ Module Module1
                     Console.WriteLine("Computer System")
                     Dim ds As DataSet = ActiveManager.WMIQuery(Dev.IPAddress, "select Name, Domain, Manufacturer, Model, TotalPhysicalMemory from win32_ComputerSystem")
                     If Not IsNothing(ds) Then
-                        If Not IsNothing(ds.Tables(0)) Then
+                        If ds.Tables.Count > 0 Then
                             For Each dr As DataRow In ds.Tables(0).Rows
                                 Console.WriteLine(dr(0).ToString & " " & dr(1).ToString & " " & dr(2).ToString & " " & dr(3).ToString & " " & dr(4).ToString)
                                 Dim CompSys As New Asset_HW_ComputerSystem
@@ -726,7 +724,7 @@ Module Module1
         Try
             Dim ds As DataSet = ActiveManager.WMIQueryByDeviceID(deviceID, "select Name, Domain, Manufacturer, Model, TotalPhysicalMemory from win32_ComputerSystem")
             If Not IsNothing(ds) Then
-                If Not IsNothing(ds.Tables(0)) Then
+                If ds.Tables.Count > 0 Then
                     ' An empty result table makes Rows(0) throw rather than give Nothing; the
                     ' catch then ends the function, which returns Nothing.
                     Dim dr As DataRow = ds.Tables(0).Rows(0)
@@ -773,7 +771,7 @@ Module Module1
                     Console.WriteLine("Processor")
                     Dim ds As DataSet = ActiveManager.WMIQuery(Dev.IPAddress, "select DeviceID, Name, DataWidth, NumberOfCores, MaxclockSpeed from win32_Processor")
                     If Not IsNothing(ds) Then
-                        If Not IsNothing(ds.Tables(0)) Then
+                        If ds.Tables.Count > 0 Then
                             For Each col As DataColumn In ds.Tables(0).Columns
                                 Console.Write(col.ColumnName.ToString & vbTab)
                             Next
@@ -810,7 +808,7 @@ Module Module1
             Dim Processors = New List(Of Asset_HW_Processor)
             Dim ds As DataSet = ActiveManager.WMIQueryByDeviceID(DeviceID, "select DeviceID, Name, DataWidth, NumberOfCores, MaxclockSpeed from win32_Processor")
             If Not IsNothing(ds) Then
-                If Not IsNothing(ds.Tables(0)) Then
+                If ds.Tables.Count > 0 Then
                     For Each col As DataColumn In ds.Tables(0).Columns
                         Console.Write(col.ColumnName.ToString & vbTab)
                     Next
@@ -881,7 +879,7 @@ Module Module1
         Try
             ds = ActiveManager.WMIQueryByDeviceID(DeviceID, "select Name, ID, ParentID from win32_ServerFeature")
             If Not IsNothing(ds) Then
-                If Not IsNothing(ds.Tables(0)) Then
+                If ds.Tables.Count > 0 Then
                     For Each dc As DataColumn In ds.Tables(0).Columns
                         Console.Write(dc.ColumnName.ToString & vbTab)
                     Next
@@ -956,7 +954,7 @@ Module Module1
         Try
             Dim ds As DataSet = ActiveManager.WMIQuery(IPAddress, Query)
             If Not IsNothing(ds) Then
-                If Not IsNothing(ds.Tables(0)) Then
+                If ds.Tables.Count > 0 Then
                     For Each dr As DataRow In ds.Tables(0).Rows
                         ' The columns are read by position in the select order: month, day, hour,
                         ' minute, year.
@@ -996,7 +994,7 @@ Module Module1
                         ' Status False means the query ran and failed; StatusText carries the
                         ' reason.
                         If PS.Status = True Then
-                            If Not IsNothing(PS.Data.Tables(0)) Then
+                            If PS.Data.Tables.Count > 0 Then
                                 For Each dr As DataRow In PS.Data.Tables(0).Rows
                                     Console.WriteLine(dr(0).ToString & " " & dr(1).ToString & " " & dr(2).ToString & " " & dr(3).ToString & " " & dr(4).ToString & " " & dr(5).ToString)
                                 Next
@@ -1033,7 +1031,7 @@ Module Module1
                     Dim PS As DataSetData = ActiveManager.PowerShellQuery(Dev.IPAddress, "Get-ScheduledTask | Get-ScheduledTaskInfo | where-object NumberOfMissedRuns -gt 0| Select TaskName, TaskPath, LastRunTime, NextRunTime, LastTaskResult, NumberofMissedRuns  | Sort-Object TaskName", Nothing, "Default")
                     If Not IsNothing(PS) Then
                         If PS.Status = True Then
-                            If Not IsNothing(PS.Data.Tables(0)) Then
+                            If PS.Data.Tables.Count > 0 Then
                                 For Each dr As DataRow In PS.Data.Tables(0).Rows
                                     Console.WriteLine(dr(0).ToString & " " & dr(1).ToString & " " & dr(2).ToString & " " & dr(3).ToString & " " & dr(4).ToString & " " & dr(5).ToString)
                                 Next
@@ -1071,7 +1069,7 @@ Module Module1
                     Dim PS As DataSetData = ActiveManager.PowerShellQuery(Dev.IPAddress, "Get-ScheduledTask -TaskPath ""\"" | Get-ScheduledTaskInfo | Select TaskName, TaskPath, LastRunTime, NextRunTime, LastTaskResult, NumberofMissedRuns, State  | Sort-Object TaskName", Nothing, "Default")
                     If Not IsNothing(PS) Then
                         If PS.Status = True Then
-                            If Not IsNothing(PS.Data.Tables(0)) Then
+                            If PS.Data.Tables.Count > 0 Then
                                 For Each dr As DataRow In PS.Data.Tables(0).Rows
                                     Console.WriteLine(dr(0).ToString & " " & dr(1).ToString & " " & dr(2).ToString & " " & dr(3).ToString & " " & dr(4).ToString & " " & dr(5).ToString & " " & dr(6).ToString)
                                 Next
