@@ -121,8 +121,7 @@ Module Module1
     ''' </summary>
     Sub RunServerList()
         Try
-            Dim outPut As String = ""
-            outPut = BootstrapReport.CreateBootstrapReportHeader
+            Dim outPut As String = BootstrapReport.CreateBootstrapReportHeader
             For Each Dev As DeviceSettings In ActiveManager.getDeviceSettingsByDeviceType(Devicetype.Windows)
                 If Dev.Status = DeviceStatus.Active Then
                     ' A device with missing inventory yields Nothing, and VB concatenation treats
@@ -759,8 +758,7 @@ Module Module1
     Sub getWindowsProcessors()
         Dim Processors = New List(Of Asset_HW_Processor)
         Try
-            Dim Devs As List(Of DeviceSettings) = ActiveManager.getDeviceSettingsByDeviceType(Devicetype.Windows)
-            For Each Dev As DeviceSettings In Devs
+            For Each Dev As DeviceSettings In ActiveManager.getDeviceSettingsByDeviceType(Devicetype.Windows)
                 If Dev.Status = DeviceStatus.Active Then
                     If Not String.IsNullOrEmpty(Dev.HostName) Then
                         Console.WriteLine("Host : " & Dev.HostName)
@@ -914,19 +912,11 @@ Module Module1
     ''' Collects the addresses of active devices first, then queries their local time in parallel.
     ''' </summary>
     Sub getWindowsLocalTime()
-        Dim NrThreads As Integer
         Try
             Dim Lst As New List(Of String)
             For Each Dev As DeviceSettings In ActiveManager.getDeviceSettingsByDeviceType(Devicetype.Windows)
                 If Dev.Status = DeviceStatus.Active Then
-                    If Not String.IsNullOrEmpty(Dev.HostName) Then
-
-                        Dim str = Dev.HostName
-                    Else
-                        Dim str = Dev.IPAddress
-                    End If
-                    ' The IP address is queried even when a host name exists; the host name branch
-                    ' above does not affect the list.
+                    ' The IP address is queried even when a host name exists.
                     Lst.Add(Dev.IPAddress)
                 End If
             Next
@@ -940,8 +930,7 @@ Module Module1
                                            WMIQuery(ip, "select Month, Day, Hour, Minute, Year from win32_localtime")
                                        End Sub)
             ' This counts the servers attempted, not the ones that answered.
-            NrThreads = Lst.Count
-            Console.WriteLine("Checked " & NrThreads & " servers")
+            Console.WriteLine("Checked " & Lst.Count & " servers")
         Catch ex As Exception
         End Try
     End Sub
@@ -976,7 +965,6 @@ Module Module1
     ''' Lists the scheduled tasks of each active device through a remote PowerShell query.
     ''' </summary>
     Sub GetScheduledTasks()
-        Dim LogicalDisks = New List(Of Asset_HW_LogicalDisk)
         Try
             For Each Dev As DeviceSettings In ActiveManager.getDeviceSettingsByDeviceType(Devicetype.Windows)
                 If Dev.Status = DeviceStatus.Active Then
@@ -1015,7 +1003,6 @@ Module Module1
     End Sub
 
     Sub GetScheduledTasksMissedRuns()
-        Dim LogicalDisks = New List(Of Asset_HW_LogicalDisk)
         Try
             For Each Dev As DeviceSettings In ActiveManager.getDeviceSettingsByDeviceType(Devicetype.Windows)
                 If Dev.Status = DeviceStatus.Active Then
@@ -1052,7 +1039,6 @@ Module Module1
     End Sub
 
     Sub GetScheduledTasksRoot()
-        Dim LogicalDisks = New List(Of Asset_HW_LogicalDisk)
         Try
             For Each Dev As DeviceSettings In ActiveManager.getDeviceSettingsByDeviceType(Devicetype.Windows)
                 If Dev.Status = DeviceStatus.Active Then
