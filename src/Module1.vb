@@ -110,7 +110,7 @@ Module Module1
         Catch ex As Exception
             ' Errors from connecting or from the chosen action end up here; the program then exits
             ' normally.
-            Console.WriteLine("Error in Main " & ex.Message.ToString)
+            Console.WriteLine("Error in Main " & ex.Message)
         End Try
 
     End Sub
@@ -537,7 +537,7 @@ Module Module1
                                 ' This strips the four-character device prefix, for example
                                 ' "\\.\PHYSICALDRIVE0" becomes "PHYSICALDRIVE0".
                                 If Disk.Name.StartsWith("\\.\") Then
-                                    Disk.Name = Disk.Name.Remove(0, 4).ToString
+                                    Disk.Name = Disk.Name.Remove(0, 4)
                                 End If
 
                                 PhysicalDisks.Add(Disk)
@@ -572,7 +572,7 @@ Module Module1
                     Dim lst As List(Of Asset_NET_RouteIPv4) = Asset_getWindowsIPv4Routes(Dev.DeviceID)
                     If Not IsNothing(lst) Then
                         For Each rte As Asset_NET_RouteIPv4 In lst
-                            Console.WriteLine(rte.Name.ToString & ", " & INET_NTOA(rte.Destination) & ", " & INET_NTOA(rte.Netmask) & ", " & INET_NTOA(rte.Gateway) & ", " & rte.Metric.ToString)
+                            Console.WriteLine(rte.Name & ", " & INET_NTOA(rte.Destination) & ", " & INET_NTOA(rte.Netmask) & ", " & INET_NTOA(rte.Gateway) & ", " & rte.Metric.ToString)
                         Next
                     Else
                         ' Asset_getWindowsIPv4Routes returns an empty list when the query gives
@@ -771,7 +771,7 @@ Module Module1
                     If Not IsNothing(ds) Then
                         If ds.Tables.Count > 0 Then
                             For Each col As DataColumn In ds.Tables(0).Columns
-                                Console.Write(col.ColumnName.ToString & vbTab)
+                                Console.Write(col.ColumnName & vbTab)
                             Next
                             Console.WriteLine("")
                             For Each dr As DataRow In ds.Tables(0).Rows
@@ -808,7 +808,7 @@ Module Module1
             If Not IsNothing(ds) Then
                 If ds.Tables.Count > 0 Then
                     For Each col As DataColumn In ds.Tables(0).Columns
-                        Console.Write(col.ColumnName.ToString & vbTab)
+                        Console.Write(col.ColumnName & vbTab)
                     Next
                     For Each dr As DataRow In ds.Tables(0).Rows
                         Dim Proc As New Asset_HW_Processor
@@ -879,7 +879,7 @@ Module Module1
             If Not IsNothing(ds) Then
                 If ds.Tables.Count > 0 Then
                     For Each dc As DataColumn In ds.Tables(0).Columns
-                        Console.Write(dc.ColumnName.ToString & vbTab)
+                        Console.Write(dc.ColumnName & vbTab)
                     Next
                     For Each dr As DataRow In ds.Tables(0).Rows
                         Dim ASR As New Asset_SW_FeatureRole
