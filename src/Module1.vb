@@ -920,10 +920,10 @@ Module Module1
                     Lst.Add(Dev.IPAddress)
                 End If
             Next
-            Dim opa As New ParallelOptions
+            Dim Options As New ParallelOptions
             ' At most eight servers are queried at the same time.
-            opa.MaxDegreeOfParallelism = 8
-            Parallel.ForEach(Lst, opa, Sub(ip)
+            Options.MaxDegreeOfParallelism = 8
+            Parallel.ForEach(Lst, Options, Sub(ip)
                                            ' Console writes are synchronized, so lines from
                                            ' different servers stay whole but appear in completion
                                            ' order; each line ends with the IP to tell them apart.
